@@ -1,0 +1,4 @@
+Partial Class GradingPage
+    Inherits PageBase
+
+End Class
