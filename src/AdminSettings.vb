@@ -17,7 +17,7 @@ Public NotInheritable Class AdminSettings
   ' Hash to verify the built-in password (SHA256 of salt followed by the password)
   Private Const BuiltInSalt As String = "DChart.Publish.v1" & "|"
   ''' <summary>
-  ''' Upper-case hex, as produced by Convert.ToHexString; the comparison is byte-exact, so the case
+  ''' Upper-case hex, as produced by Hash; the comparison is byte-exact, so the case
   ''' matters.
   ''' </summary>
   Private Const BuiltInHash As String = "CEE35F4E3BAB43B5BC059E356DBBF07100215976BD5A422CACB1BE2BAFC9E762"
@@ -69,7 +69,11 @@ Public NotInheritable Class AdminSettings
   ''' <summary>Sets a password of the administrator and writes Admin.json in its new state.</summary>
   Public Sub SetPassword(newPassword As String)
     ' A fresh 16-byte random salt on every change, stored as 24 Base64 characters.
-    PasswordSalt = Convert.ToBase64String(RandomNumberGenerator.GetBytes(16))
+    Dim salt(15) As Byte
+    Using random = RandomNumberGenerator.Create()
+      random.GetBytes(salt)
+    End Using
+    PasswordSalt = Convert.ToBase64String(salt)
     PasswordHash = Hash(PasswordSalt & "|" & newPassword)
     Save()
   End Sub
@@ -82,13 +86,22 @@ Public NotInheritable Class AdminSettings
   End Sub
 
   Private Shared Function Hash(text As String) As String
-    Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(text)))
+    ' Upper-case hex without separators, as the stored hashes are written.
+    Using sha = SHA256.Create()
+      Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "")
+    End Using
   End Function
 
   Private Shared Function SameHash(a As String, b As String) As Boolean
-    ' FixedTimeEquals returns False at once for different lengths; every hash here is 64 hex
-    ' characters.
-    Return CryptographicOperations.FixedTimeEquals(Encoding.ASCII.GetBytes(a), Encoding.ASCII.GetBytes(b))
+    ' Every byte is compared whatever the first difference, so the time taken does not tell where
+    ' it is. Different lengths give False at once; every hash here is 64 hex characters.
+    Dim x = Encoding.ASCII.GetBytes(a), y = Encoding.ASCII.GetBytes(b)
+    If x.Length <> y.Length Then Return False
+    Dim difference = 0
+    For i = 0 To x.Length - 1
+      difference = difference Or (CInt(x(i)) Xor CInt(y(i)))
+    Next
+    Return difference = 0
   End Function
 #Region "Persistence"
 

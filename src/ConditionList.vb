@@ -22,13 +22,8 @@ Public Class ConditionList
 
     Protected Overrides Sub OnHandleCreated(e As EventArgs)
         MyBase.OnHandleCreated(e)
-        ' LogicalToDeviceUnits depends on the current DPI, so the row height is set once a handle
-        ' exists and again on every DPI change. For example, 40 at 150% becomes 60.
-        ItemHeight = LogicalToDeviceUnits(40)
-    End Sub
-
-    Protected Overrides Sub OnDpiChangedAfterParent(e As EventArgs)
-        MyBase.OnDpiChangedAfterParent(e)
+        ' LogicalToDeviceUnits depends on the screen's DPI, so the row height is set once a handle
+        ' exists. For example, 40 at 150% becomes 60.
         ItemHeight = LogicalToDeviceUnits(40)
     End Sub
 

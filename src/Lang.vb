@@ -185,3 +185,12 @@ Public Module Lang
   End Function
 
 End Module
+
+''' <summary>The interface languages, in the order of Lang.Languages.</summary>
+Public Enum AppLanguage
+  English
+  French
+  German
+  Italian
+  Spanish
+End Enum

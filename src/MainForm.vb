@@ -137,8 +137,8 @@ Public Class MainForm
         cboLanguage.Font = Theme.BodyFont
         cboLanguage.Width = 130
         cboLanguage.Margin = New Padding(0, 4, 6, 0)
-        For Each lang As AppLanguage In Lang.Languages
-            cboLanguage.Items.Add(Lang.LanguageName(lang))
+        For Each language As AppLanguage In Lang.Languages
+            cboLanguage.Items.Add(Lang.LanguageName(language))
         Next
         ' The index is set before the SelectedIndexChanged handler is attached, so filling the
         ' list never triggers a restart. If the saved language is not in Lang.Languages, IndexOf

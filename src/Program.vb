@@ -72,7 +72,6 @@ Public Module Program
 
    <STAThread>
    Public Sub Main()
-      Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
       Application.EnableVisualStyles()
       Application.SetCompatibleTextRenderingDefault(False)
       ' Exceptions on the UI thread show a dialog instead of ending the program.
