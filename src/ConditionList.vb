@@ -25,6 +25,8 @@ Public Class ConditionList
         ' LogicalToDeviceUnits depends on the screen's DPI, so the row height is set once a handle
         ' exists. For example, 40 at 150% becomes 60.
         ItemHeight = LogicalToDeviceUnits(40)
+        ' Mono scrolls a list selected before it had a height one row past its selection.
+        If SelectedIndex >= 0 Then TopIndex = SelectedIndex
     End Sub
 
     Protected Overrides Sub OnMouseMove(e As MouseEventArgs)

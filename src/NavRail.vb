@@ -129,81 +129,84 @@ Public Class NavRail
       If disposing Then _tip.Dispose()
       MyBase.Dispose(disposing)
    End Sub
+End Class
 
-   ''' <summary>One row of the rail: glyph column, then the text while the rail is expanded.</summary>
-   Private NotInheritable Class NavItem
-      Inherits Button
+''' <summary>One row of the rail (and a section tab of the settings page): glyph column, then the
+''' text while the row is wide enough.</summary>
+Friend NotInheritable Class NavItem
+   Inherits Button
 
-      Public ReadOnly Id As String
-      Public AtBottom As Boolean
-      Public IsAction As Boolean
-      Private ReadOnly _glyph As String
-      Private ReadOnly _isToggle As Boolean
-      Private _selected As Boolean
-      Private _hover As Boolean
+   Public ReadOnly Id As String
+   Public AtBottom As Boolean
+   Public IsAction As Boolean
+   Private ReadOnly _glyph As String
+   Private ReadOnly _isToggle As Boolean
+   Private _selected As Boolean
+   Private _hover As Boolean
 
-      Public Sub New(id As String, text As String, glyph As String, isToggle As Boolean)
-         Me.Id = id
-         Me.Text = text
-         _glyph = glyph
-         _isToggle = isToggle
-         SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or
-                  ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
-         Font = If(isToggle, Theme.StrongFont, Theme.BodyFont)
-         Cursor = Cursors.Hand
-         AccessibleName = text
-      End Sub
+   Public Sub New(id As String, text As String, glyph As String, isToggle As Boolean)
+      Me.Id = id
+      Me.Text = text
+      _glyph = glyph
+      _isToggle = isToggle
+      SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or
+               ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
+      Font = If(isToggle, Theme.StrongFont, Theme.BodyFont)
+      Cursor = Cursors.Hand
+      AccessibleName = text
+   End Sub
 
-      Public Property Selected As Boolean
-         Get
-            Return _selected
-         End Get
-         Set(value As Boolean)
-            _selected = value
-            Invalidate()
-         End Set
-      End Property
+   Public Property Selected As Boolean
+      Get
+         Return _selected
+      End Get
+      Set(value As Boolean)
+         _selected = value
+         Invalidate()
+      End Set
+   End Property
 
-      Protected Overrides Sub OnMouseEnter(e As EventArgs)
-         _hover = True : Invalidate()
-         MyBase.OnMouseEnter(e)
-      End Sub
+   Protected Overrides Sub OnMouseEnter(e As EventArgs)
+      _hover = True : Invalidate()
+      MyBase.OnMouseEnter(e)
+   End Sub
 
-      Protected Overrides Sub OnMouseLeave(e As EventArgs)
-         _hover = False : Invalidate()
-         MyBase.OnMouseLeave(e)
-      End Sub
+   Protected Overrides Sub OnMouseLeave(e As EventArgs)
+      _hover = False : Invalidate()
+      MyBase.OnMouseLeave(e)
+   End Sub
 
-      Protected Overrides Sub OnPaint(e As PaintEventArgs)
-         Dim g = e.Graphics
-         Dim pal = Theme.Current
-         g.Clear(pal.Surface)
-         g.SmoothingMode = SmoothingMode.AntiAlias
-         If _selected OrElse _hover Then
-            Using path = Theme.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), 8.0F),
-                  brush As New SolidBrush(If(_selected, pal.PrimarySoft, pal.Canvas))
-               g.FillPath(brush, path)
-            End Using
-         End If
-         If _selected Then
-            Using bar As New SolidBrush(pal.Primary)
-               g.FillRectangle(bar, 0, 10, 3, Height - 20)
-            End Using
-         End If
-         Dim fore = If(_selected, pal.Primary, pal.Ink)
-         ' Without the icon font the first letter stands for the glyph; the toggle then shows "≡".
-         Dim glyphFont = If(Theme.IconFont, Theme.StrongFont)
-         Dim glyph = If(Theme.IconFont IsNot Nothing, _glyph, If(_isToggle, "≡", Text.Substring(0, Math.Min(1, Text.Length))))
-         TextRenderer.DrawText(g, glyph, glyphFont, New Rectangle(0, 0, 44, Height), fore,
-                               TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
-         If Width > 80 Then
-            TextRenderer.DrawText(g, Text, If(_selected, Theme.StrongFont, Font), New Rectangle(48, 0, Width - 52, Height),
-                                  fore, TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or
-                                  TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix)
-         End If
-         If Focused AndAlso ShowFocusCues Then
-            ControlPaint.DrawFocusRectangle(g, New Rectangle(2, 2, Width - 4, Height - 4))
-         End If
-      End Sub
-   End Class
+   Protected Overrides Sub OnPaint(e As PaintEventArgs)
+      Dim g = e.Graphics
+      Dim pal = Theme.Current
+      Dim back = Theme.BackgroundBehind(Me)
+      g.Clear(back)
+      g.SmoothingMode = SmoothingMode.AntiAlias
+      If _selected OrElse _hover Then
+         ' Hovering shows the other of the two background colours.
+         Using path = Theme.RoundedRect(New RectangleF(0.5F, 0.5F, Width - 1.5F, Height - 1.5F), 8.0F),
+               brush As New SolidBrush(If(_selected, pal.PrimarySoft, If(back = pal.Canvas, pal.Surface, pal.Canvas)))
+            g.FillPath(brush, path)
+         End Using
+      End If
+      If _selected Then
+         Using bar As New SolidBrush(pal.Primary)
+            g.FillRectangle(bar, 0, 10, 3, Height - 20)
+         End Using
+      End If
+      Dim fore = If(_selected, pal.Primary, pal.Ink)
+      ' Without the icon font the first letter stands for the glyph; the toggle then shows "≡".
+      Dim glyphFont = If(Theme.IconFont, Theme.StrongFont)
+      Dim glyph = If(Theme.IconFont IsNot Nothing, _glyph, If(_isToggle, "≡", Text.Substring(0, Math.Min(1, Text.Length))))
+      TextRenderer.DrawText(g, glyph, glyphFont, New Rectangle(0, 0, 44, Height), fore,
+                            TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+      If Width > 80 Then
+         TextRenderer.DrawText(g, Text, If(_selected, Theme.StrongFont, Font), New Rectangle(48, 0, Width - 52, Height),
+                               fore, TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or
+                               TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix)
+      End If
+      If Focused AndAlso ShowFocusCues Then
+         ControlPaint.DrawFocusRectangle(g, New Rectangle(2, 2, Width - 4, Height - 4))
+      End If
+   End Sub
 End Class

@@ -47,16 +47,16 @@ Public NotInheritable Class PublishUpdateDialog
    End Function
 
    Private ReadOnly txtVersion As New TextBox With {.Width = 160}
-   Private ReadOnly txtNotes As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Vertical, .Size = New Size(ContentWidth, 80)}
-   Private ReadOnly txtSolution As New TextBox With {.Width = ContentWidth - 110}
-   Private ReadOnly txtOutput As New TextBox With {.Width = ContentWidth - 110}
+   Private ReadOnly txtNotes As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Vertical, .Size = New Size(ContentWidth, 60)}
+   Private ReadOnly txtSolution As New TextBox With {.Width = ContentWidth - 130}
+   Private ReadOnly txtOutput As New TextBox With {.Width = ContentWidth - 130}
    Private ReadOnly txtLog As New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Both,
-      .WordWrap = False, .Size = New Size(ContentWidth, 170), .Font = New Font(FontFamily.GenericMonospace, 8.5F)}
+      .WordWrap = False, .Size = New Size(ContentWidth, 150), .Font = New Font(FontFamily.GenericMonospace, 8.5F)}
    Private ReadOnly btnPublish As ModernButton
 
    Private Sub New()
       SetTitle("Publish update", "Builds a new version and the files for the update server")
-      ClientSize = New Size(ContentWidth + 56, 660)
+      ClientSize = New Size(ContentWidth + 90, 640)
       txtVersion.Text = UpdateService.VersionText(ProposedVersion(GetType(PublishUpdateDialog).Assembly.GetName().Version))
       txtSolution.Text = Program.Settings.PublishSolutionFolder
       txtOutput.Text = Program.Settings.PublishOutputFolder

@@ -14,7 +14,7 @@ Public Class SettingsPage
       .BackColor = Theme.Canvas, .Padding = New Padding(0, 6, 16, 0)}
    Private ReadOnly _host As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True, .BackColor = Theme.Canvas}
    Private ReadOnly _sections As New Dictionary(Of String, Control)
-   Private ReadOnly _sectionTabs As New Dictionary(Of String, RadioButton)
+   Private ReadOnly _sectionTabs As New Dictionary(Of String, NavItem)
 
    Private ReadOnly _remember As CheckBox = MakeOption(Tr("Open the last scale and grade viewed at start-up"), Program.Settings.RememberLastScale)
    Private ReadOnly _strip As CheckBox = MakeOption(Tr("Show the row of grade pictures under the picture"), Program.Settings.ShowGradeStrip)
@@ -40,7 +40,7 @@ Public Class SettingsPage
       Dim checkNow = ModernButton.Create(Tr("Check for updates now"), ButtonKind.Secondary, ChrW(&HE895))
       checkNow.Margin = New Padding(0, 8, 0, 6)
       AddHandler checkNow.Click, Sub() _main.CheckForUpdates(Nothing, FindForm())
-      AddSection("general", Tr("General"),
+      AddSection("general", Tr("General"), ChrW(&HE713),
                  Section(Tr("Start-up"), _remember, _strip),
                  Section(Tr("Updates"), _updates, checkNow))
 
@@ -56,7 +56,7 @@ Public Class SettingsPage
          _language.Items.Add(Lang.LanguageName(language))
       Next
       _language.SelectedIndex = Array.IndexOf(Lang.Languages, Program.Settings.Language)
-      AddSection("appearance", Tr("Appearance and language"),
+      AddSection("appearance", Tr("Appearance and language"), ChrW(&HE790),
                  Section(Tr("Colour scheme"), tileRow),
                  Section(Tr("Language"), _language,
                          Hint(Tr("A new colour scheme or language is applied when you save: the window opens again with it."))))
@@ -64,7 +64,7 @@ Public Class SettingsPage
       Dim admin = ModernButton.Create(Tr("Open Admin…"), ButtonKind.Secondary, ChrW(&HE72E))
       admin.Margin = New Padding(0, 4, 0, 6)
       AddHandler admin.Click, Sub() AdminDialog.ShowProtected(FindForm())
-      AddSection("admin", Tr("Admin"),
+      AddSection("admin", Tr("Admin"), ChrW(&HE7EF),
                  Section(Tr("Admin"), Hint(Tr("Tools for the administrator, such as publishing an update. The administrator password is asked first.")), admin))
 
       Content.Controls.Add(_host)
@@ -88,7 +88,9 @@ Public Class SettingsPage
    ''' the general one.</summary>
    Public Sub SelectPage(name As String)
       If name Is Nothing OrElse Not _sections.ContainsKey(name) Then name = "general"
-      _sectionTabs(name).Checked = True
+      For Each entry In _sectionTabs
+         entry.Value.Selected = entry.Key = name
+      Next
       _host.Controls.Clear()
       _host.Controls.Add(_sections(name))
    End Sub
@@ -120,21 +122,15 @@ Public Class SettingsPage
       Next
    End Sub
 
-   Private Sub AddSection(name As String, text As String, ParamArray cards As Control())
+   Private Sub AddSection(name As String, text As String, glyph As String, ParamArray cards As Control())
       Dim stack As New FlowLayoutPanel With {
          .FlowDirection = FlowDirection.TopDown, .WrapContents = False, .AutoSize = True,
          .AutoSizeMode = AutoSizeMode.GrowAndShrink, .BackColor = Theme.Canvas, .Padding = New Padding(0, 6, 0, 0)}
       stack.Controls.AddRange(cards)
       _sections(name) = stack
-      ' A tab is a radio button drawn as a flat button, so exactly one is checked.
-      Dim tab As New RadioButton With {
-         .Text = text, .Appearance = Appearance.Button, .FlatStyle = FlatStyle.Flat, .Width = 220, .Height = 40,
-         .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(10, 0, 0, 0), .Font = Theme.BodyFont,
-         .BackColor = Theme.Canvas, .ForeColor = Theme.Ink, .Cursor = Cursors.Hand, .Margin = New Padding(0, 0, 0, 4)}
-      tab.FlatAppearance.BorderSize = 0
-      tab.FlatAppearance.CheckedBackColor = Theme.Current.PrimarySoft
-      tab.FlatAppearance.MouseOverBackColor = Theme.Surface
-      AddHandler tab.CheckedChanged, Sub() If tab.Checked Then SelectPage(name)
+      ' The tabs look like the items of the navigation rail.
+      Dim tab As New NavItem(name, text, glyph, False) With {.Size = New Size(220, 44), .Margin = New Padding(0, 0, 0, 4)}
+      AddHandler tab.Click, Sub() SelectPage(name)
       _sectionTabs(name) = tab
       _tabs.Controls.Add(tab)
    End Sub

@@ -255,6 +255,11 @@ Public Module Theme
             Return Current.PrimarySoft
          End Get
       End Property
+      Public Overrides ReadOnly Property MenuItemPressedGradientMiddle As Color
+         Get
+            Return Current.PrimarySoft
+         End Get
+      End Property
       Public Overrides ReadOnly Property MenuItemPressedGradientEnd As Color
          Get
             Return Current.PrimarySoft

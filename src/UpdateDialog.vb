@@ -118,6 +118,7 @@ Public NotInheritable Class UpdateDialog
          Log.Error("Starting the installer", ex)
          ShowProblem(Tr("The installer could not be started: {0}", ex.Message))
          _install.Enabled = True
+         _skip.Enabled = True
          Return
       End Try
       ' The installer replaces the program's files, so the program ends.
