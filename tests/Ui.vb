@@ -45,6 +45,8 @@ Public Module Ui
 
    Private Sub Fresh()
       _answerFailure = Nothing
+      Answers.Clear()
+      Busy.Clear()
       For Each file In Directory.GetFiles(AppSettings.SettingsFolder)
          IO.File.Delete(file)
       Next
@@ -54,20 +56,34 @@ Public Module Ui
       GetType(Program).GetField("_restartMainWindow", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, False)
    End Sub
 
-   ''' <summary>Once a window of type T is open, hands it to answer, from inside its modal loop; a
-   ''' failing answer closes the window and fails the test.</summary>
+   Private ReadOnly Answers As New Queue(Of KeyValuePair(Of Type, Action(Of Form)))
+   Private ReadOnly Busy As New HashSet(Of Form)
+
+   ''' <summary>Once a window of type T is open, not closing and not in the middle of an earlier
+   ''' answer, hands it to answer from inside its modal loop; answers are given in the order they
+   ''' were asked for. A failing answer closes the window and fails the test.</summary>
    Public Sub Answer(Of T As Form)(answer As Action(Of T))
+      Answers.Enqueue(New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(f) answer(DirectCast(f, T))))
+      ' A timer for each answer, so that one can tick while another's answer waits in a dialog.
       Dim timer As New Windows.Forms.Timer With {.Interval = 50}
       AddHandler timer.Tick,
          Sub()
-            Dim form = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+            If Answers.Count = 0 Then
+               timer.Dispose()
+               Return
+            End If
+            Dim form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(
+               Function(f) Answers.Peek().Key.IsInstanceOfType(f) AndAlso f.Visible AndAlso
+                           f.DialogResult = DialogResult.None AndAlso Not Busy.Contains(f))
             If form Is Nothing Then Return
-            timer.Dispose()
+            Busy.Add(form)
             Try
-               answer(form)
+               Answers.Dequeue().Value.Invoke(form)
             Catch ex As Exception
                _answerFailure = If(_answerFailure, ex)
                form.Close()
+            Finally
+               Busy.Remove(form)
             End Try
          End Sub
       timer.Start()
@@ -80,6 +96,20 @@ Public Module Ui
          Application.DoEvents()
          Thread.Sleep(10)
       Loop While Date.Now < until
+   End Sub
+
+   ''' <summary>Waits for a task begun on the window thread, letting that thread run its
+   ''' continuations meanwhile, as the program's message loop does; a failure is thrown.</summary>
+   Public Function Completed(Of T)(task As Task(Of T)) As T
+      Completed(DirectCast(task, Task))
+      Return task.Result
+   End Function
+
+   Public Sub Completed(task As Task)
+      While Not task.IsCompleted
+         Pump(20)
+      End While
+      If task.IsFaulted Then ExceptionDispatchInfo.Capture(task.Exception.GetBaseException()).Throw()
    End Sub
 
    ''' <summary>A new main window, shown as the program shows it.</summary>
