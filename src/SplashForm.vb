@@ -7,12 +7,14 @@ Public NotInheritable Class SplashForm
 
    Private Shared _splash As SplashForm
 
-   ''' <summary>Shows the splash screen and paints it at once, since no message loop runs yet.</summary>
+   ''' <summary>Shows the splash screen and paints it at once, its logo, title and version too:
+   ''' no message loop runs yet, so the pending paint messages are run here.</summary>
    Public Shared Sub ShowNow()
       If _splash IsNot Nothing Then Return
       _splash = New SplashForm()
       _splash.Show()
       _splash.Refresh()
+      Application.DoEvents()
    End Sub
 
    ''' <summary>Closes the splash screen once the main window is shown, and hands that window the
