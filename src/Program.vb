@@ -124,8 +124,12 @@ Public Module Program
    Public Sub OpenUrl(target As String)
       Try
          ' Shell execute hands the target to its default handler; without it a URL cannot be
-         ' started.
-         Process.Start(New ProcessStartInfo(target) With {.UseShellExecute = True})
+         ' started. Mono on Unix no longer hands a URL on that way, so there xdg-open gets it.
+         If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", target)
+         Else
+            Process.Start(New ProcessStartInfo(target) With {.UseShellExecute = True})
+         End If
       Catch ex As Exception
          MessageDialog.Show(Tr("Could not open {0}", target) & Environment.NewLine & ex.Message,
                             ProductTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)

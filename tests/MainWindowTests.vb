@@ -133,24 +133,40 @@ Public Class MainWindowTests
 
    <Fact>
    Public Sub WebsiteAndPaperAreHandedToTheSystemAndAFailureIsShown()
-      ' This machine has no program to open addresses with (no xdg-open), so the system refuses
-      ' each one and the themed message names it.
+      ' The xdg-open of this folder records each address it is handed; with none on the PATH, the
+      ' themed message names the address.
+      Dim folder = Path.Combine(Path.GetTempPath(), "xdg-" & Guid.NewGuid().ToString("N"))
+      Dim handed = Path.Combine(folder, "handed")
+      Directory.CreateDirectory(folder)
+      File.WriteAllText(Path.Combine(folder, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & handed & "'" & vbLf)
+      Process.Start("chmod", "+x " & Path.Combine(folder, "xdg-open")).WaitForExit()
+      Dim handedSoFar = Function(count As Integer)
+                           Dim until = Date.Now.AddSeconds(5)
+                           While (Not File.Exists(handed) OrElse File.ReadAllLines(handed).Length < count) AndAlso Date.Now < until
+                              Pump(50)
+                           End While
+                           Return If(File.Exists(handed), File.ReadAllLines(handed), {})
+                        End Function
       Run(Sub()
              Dim main = ShowMain()
              Dim shown As New List(Of String)
-             Dim record = Sub(dialog As MessageDialog)
-                             shown.Add(TextOf(dialog))
-                             dialog.Close()
-                          End Sub
-             Answer(record)
-             MenuNamed(main, "About", "www.minerex-software-solutions.com").PerformClick()
-             Key(main, Keys.F1)
-             Answer(record)
-             Click(ButtonNamed(main, "Read Professor Evnerel's paper (PDF)"))
-             Assert.Equal(2, shown.Count)
-             Assert.Contains("Could not open https://www.minerex-software-solutions.com", shown(0))
-             Assert.Contains("Could not open " & Program.ReferenceUrl, shown(1))
+             Answer(Of MessageDialog)(Sub(dialog)
+                                         shown.Add(TextOf(dialog))
+                                         dialog.Close()
+                                      End Sub)
+             Dim paper As ButtonBase = Nothing
+             WithPath(folder, Sub()
+                                 MenuNamed(main, "About", "www.minerex-software-solutions.com").PerformClick()
+                                 Assert.Equal({"https://www.minerex-software-solutions.com"}, handedSoFar(1))
+                                 Key(main, Keys.F1)
+                                 paper = ButtonNamed(main, "Read Professor Evnerel's paper (PDF)")
+                                 Click(paper)
+                                 Assert.Equal({"https://www.minerex-software-solutions.com", Program.ReferenceUrl}, handedSoFar(2))
+                              End Sub)
+             WithPath(AppContext.BaseDirectory, Sub() Click(paper))
+             Assert.Contains("Could not open " & Program.ReferenceUrl, shown.Single())
           End Sub)
+      Directory.Delete(folder, True)
    End Sub
 
    <Fact>

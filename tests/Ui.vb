@@ -176,6 +176,18 @@ Public Module Ui
       Return CBool(CallMember(control, "ProcessCmdKey", New Message(), keyData))
    End Function
 
+   ''' <summary>Runs body with folder alone on the PATH, so that the xdg-open the program hands
+   ''' addresses to is the one in folder, or none, on any machine.</summary>
+   Public Sub WithPath(folder As String, body As Action)
+      Dim systemPath = Environment.GetEnvironmentVariable("PATH")
+      Environment.SetEnvironmentVariable("PATH", folder)
+      Try
+         body()
+      Finally
+         Environment.SetEnvironmentVariable("PATH", systemPath)
+      End Try
+   End Sub
+
    ''' <summary>True when the main window was closed to be built again (scheme or language changed).</summary>
    Public ReadOnly Property Restarting As Boolean
       Get

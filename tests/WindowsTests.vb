@@ -18,7 +18,7 @@ Public Class WindowsTests
                                                                  opened = TextOf(dialog)
                                                                  dialog.Close()
                                                               End Sub)
-                                     CallMember(site, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(site.Links(0)))
+                                     WithPath(AppContext.BaseDirectory, Sub() CallMember(site, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(site.Links(0))))
                                      Escape(about)
                                   End Sub)
              Click(ButtonNamed(main, "About"))
