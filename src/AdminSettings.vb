@@ -73,16 +73,32 @@ Public NotInheritable Class AdminSettings
     Using random = RandomNumberGenerator.Create()
       random.GetBytes(salt)
     End Using
+    Dim oldSalt = PasswordSalt, oldHash = PasswordHash
     PasswordSalt = Convert.ToBase64String(salt)
     PasswordHash = Hash(PasswordSalt & "|" & newPassword)
-    Save()
+    Try
+      Save()
+    Catch
+      ' Admin.json was not written, so the password before stays in force.
+      PasswordSalt = oldSalt
+      PasswordHash = oldHash
+      Throw
+    End Try
   End Sub
 
   ''' <summary>Eliminates the password set: it goes back to the built-in one.</summary>
   Public Sub ResetPassword()
+    Dim oldSalt = PasswordSalt, oldHash = PasswordHash
     PasswordSalt = ""
     PasswordHash = ""
-    Save()
+    Try
+      Save()
+    Catch
+      ' Admin.json was not written, so the own password stays in force.
+      PasswordSalt = oldSalt
+      PasswordHash = oldHash
+      Throw
+    End Try
   End Sub
 
   Private Shared Function Hash(text As String) As String

@@ -115,7 +115,8 @@ Public NotInheritable Class SettingsJson
         If type Is GetType(Boolean) Then Return Boolean.Parse(text)
         ' Parsing through Double accepts "3.0" or "1e2". CInt rounds half to even, so 2.5 gives 2.
         If type Is GetType(Integer) Then Return CInt(Double.Parse(text, Inv))
-        If type Is GetType(Long) Then Return CLng(Double.Parse(text, Inv))
+        ' Long goes through Decimal, which holds all its digits where Double keeps only 15 to 17.
+        If type Is GetType(Long) Then Return CLng(Decimal.Parse(text, NumberStyles.Float, Inv))
         If type Is GetType(Single) Then Return Single.Parse(text, Inv)
         If type Is GetType(Double) Then Return Double.Parse(text, Inv)
         If type Is GetType(Decimal) Then Return Decimal.Parse(text, Inv)
