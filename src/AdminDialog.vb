@@ -152,12 +152,10 @@ Public NotInheritable Class AdminDialog
         ' reason the previous attempt failed.
         Dim problem = ""
         Do
-            ' The minimum of 6 appears here, in the check and in the message below, and all three
-            ' must change together.
-            Dim password = AskNew(String.Format("New password (at least {0} characters)", 6), problem)
+            Dim password = AskNew(String.Format("New password (at least {0} characters)", AdminSettings.MinimumLength), problem)
             If password Is Nothing Then Return
-            If password.Length < 6 Then
-                problem = String.Format("The password must have at least {0} characters.", 6)
+            If password.Length < AdminSettings.MinimumLength Then
+                problem = String.Format("The password must have at least {0} characters.", AdminSettings.MinimumLength)
                 Continue Do
             End If
             ' The problem is passed empty, so an earlier length or mismatch message is not shown

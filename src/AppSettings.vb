@@ -56,7 +56,7 @@ Public Class AppSettings
       If Text(map, "last_condition") <> "" Then settings.LastCondition = Text(map, "last_condition")
       ' Grades are clamped to 0..4, so "7" gives 4 and "-2" or "abc" gives 0. A number beyond the
       ' Integer range makes CInt throw and fails the whole load.
-      settings.LastGrade = Math.Max(0, Math.Min(4, CInt(Num(map, "last_grade", 0))))
+      settings.LastGrade = Math.Max(0, Math.Min(Conditions.MaxGrade, CInt(Num(map, "last_grade", 0))))
       settings.ShowGradeStrip = Text(map, "show_grade_strip") <> "0"
       settings.WindowBounds = ParseRect(Text(map, "window_bounds"))
       settings.WindowMaximised = Text(map, "window_maximised") = "1"

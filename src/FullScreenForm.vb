@@ -29,7 +29,7 @@ Public NotInheritable Class FullScreenForm
         BackColor = Color.Black
         ShowInTaskbar = False
         KeyPreview = True
-        Text = "Minerex LanviMex"
+        Text = Program.ProductTitle
         Icon = Program.AppIcon
         Cursor = Cursors.Hand
         ' Every selection change, including those made here, repaints the view. The handler is
@@ -84,7 +84,7 @@ Public NotInheritable Class FullScreenForm
                 _page.SetSelection(condition, 0, False)
                 Return True
             Case Keys.End
-                _page.SetSelection(condition, 4, False)
+                _page.SetSelection(condition, Conditions.MaxGrade, False)
                 Return True
         End Select
         Return MyBase.ProcessCmdKey(msg, keyData)

@@ -82,10 +82,10 @@ Public Class GradingPage
 
         ' Five grades, 0 to 4, each in a 20% column. Only the inner edges get a 6 px margin (12 px
         ' between thumbs), so the strip lines up with the picture card's outer edges.
-        For g As Integer = 0 To 4
+        For g As Integer = 0 To Conditions.MaxGrade
             _strip.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 20))
             Dim thumb As New GradeThumb(g) With {.Dock = DockStyle.Fill,
-                                                  .Margin = New Padding(If(g = 0, 0, 6), 0, If(g = 4, 0, 6), 0)}
+                                                  .Margin = New Padding(If(g = 0, 0, 6), 0, If(g = Conditions.MaxGrade, 0, 6), 0)}
             AddHandler thumb.Click, Sub(s, e) SetSelection(_conditionIndex, CType(s, GradeThumb).Grade)
             _thumbs.Add(thumb)
             _strip.Controls.Add(thumb, g, 0)
@@ -142,7 +142,7 @@ Public Class GradingPage
         ' Clamping makes Up on the first condition and Down on the last do nothing. Assumes
         ' Conditions.All holds at least one entry.
         conditionIndex = Math.Max(0, Math.Min(Conditions.All.Count - 1, conditionIndex))
-        grade = Math.Max(0, Math.Min(4, grade))
+        grade = Math.Max(0, Math.Min(Conditions.MaxGrade, grade))
 
         ' Repeated presses at either end raise no SelectionChanged and cause no repaint.
         If Not force AndAlso conditionIndex = _conditionIndex AndAlso grade = _grade Then
@@ -223,7 +223,7 @@ Public Class GradingPage
                 SetSelection(_conditionIndex, 0)
                 Return True
             Case Keys.End
-                SetSelection(_conditionIndex, 4)
+                SetSelection(_conditionIndex, Conditions.MaxGrade)
                 Return True
             Case Keys.D0, Keys.NumPad0
                 SetSelection(_conditionIndex, 0)

@@ -29,7 +29,7 @@ Public Class MainForm
         ' scaled separately when first shown.
         AutoScaleDimensions = New SizeF(96.0F, 96.0F)
         AutoScaleMode = AutoScaleMode.Dpi
-        Text = "Minerex LanviMex"
+        Text = Program.ProductTitle
         Icon = Program.AppIcon
         Font = Theme.BodyFont
         BackColor = Theme.Canvas
@@ -252,7 +252,7 @@ Public Class MainForm
                                                  End Sub)
 
         Dim helpMenu = TopMenu(Lang.Tr("About"))
-        MenuItem(helpMenu, Lang.Tr("About {0}", "Minerex LanviMex"), Sub()
+        MenuItem(helpMenu, Lang.Tr("About {0}", Program.ProductTitle), Sub()
                                                                               ShowAbout()
                                                                           End Sub)
         MenuItem(helpMenu, Lang.Tr("About the scales"), Sub()
@@ -438,7 +438,7 @@ Public Class MainForm
         _top.SetHeading(condition.Name, Conditions.GradeText(grade),
                         grade.ToString(Globalization.CultureInfo.CurrentCulture),
                         Conditions.GradeColour(grade))
-        Text = $"{Conditions.Caption(condition, grade)} - {"Minerex LanviMex"}"
+        Text = $"{Conditions.Caption(condition, grade)} - {Program.ProductTitle}"
     End Sub
 
     '' Shows the version number in the top bar.

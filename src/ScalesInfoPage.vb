@@ -43,7 +43,7 @@ Public Class ScalesInfoPage
 
         Dim paper = ModernButton.Create(Lang.Tr("Read Professor Evnerel's paper (PDF)"), ButtonKind.Secondary, ChrW(&HE8E5))
         paper.Margin = New Padding(0, 4, 0, 6)
-        AddHandler paper.Click, Sub() Program.OpenUrl("https://eprints.qut.edu.au/11857/1/11857a.pdf")
+        AddHandler paper.Click, Sub() Program.OpenUrl(Program.ReferenceUrl)
         stack.Controls.Add(MakeCard(Lang.Tr("The Lanvimex scales"), intro, purpose, paper))
 
         ' the five grades, colour-coded as on the result
@@ -53,7 +53,7 @@ Public Class ScalesInfoPage
         }
         gradeTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
         gradeTable.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
-        For g = 0 To 4
+        For g = 0 To Conditions.MaxGrade
             Dim swatch As New GradeSwatch(g) With {.Size = New Size(44, 30), .Margin = New Padding(0, 3, 12, 3)}
             gradeTable.Controls.Add(swatch, 0, g)
             Dim gradeLabel = Theme.MakeLabel(Conditions.GradeText(g), False)
