@@ -115,7 +115,7 @@ Public NotInheritable Class AdminSettings
     If x.Length <> y.Length Then Return False
     Dim difference = 0
     For i = 0 To x.Length - 1
-      difference = difference Or (CInt(x(i)) Xor CInt(y(i)))
+      difference = difference Or (x(i) Xor y(i))
     Next
     Return difference = 0
   End Function

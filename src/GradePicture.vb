@@ -119,7 +119,7 @@ Public Class GradePicture
 
         ' Weighted brightness out of 255. Yellow (255,255,0) gives 225, so dark text; red
         ' (255,0,0) gives 76, so white text.
-        Dim luma As Integer = (CInt(colour.R) * 299 + CInt(colour.G) * 587 + CInt(colour.B) * 114) \ 1000
+        Dim luma As Integer = (colour.R * 299 + colour.G * 587 + colour.B * 114) \ 1000
         TextRenderer.DrawText(g, _grade.ToString(Globalization.CultureInfo.CurrentCulture), Theme.SectionFont,
                               New Rectangle(bx, by, badge, badge),
                               If(luma > 150, Color.FromArgb(20, 20, 20), Color.White),

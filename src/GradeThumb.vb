@@ -107,7 +107,7 @@ Public Class GradeThumb
 
         ' Uses the same 150 threshold as the large picture's badge, so text colour on each grade
         ' colour matches.
-        Dim lum As Integer = (CInt(colour.R) * 299 + CInt(colour.G) * 587 + CInt(colour.B) * 114) \ 1000
+        Dim lum As Integer = (colour.R * 299 + colour.G * 587 + colour.B * 114) \ 1000
         TextRenderer.DrawText(g, Grade.ToString(Globalization.CultureInfo.CurrentCulture) & "  " & Conditions.GradeName(Grade), If(_selected, Theme.StrongFont, Theme.BodyFont), Rectangle.Round(captionRect),
                               If(lum > 150, Color.FromArgb(20, 20, 20), Color.White),
                               TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix)

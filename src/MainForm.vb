@@ -71,11 +71,11 @@ Public Class MainForm
     '' Builds the left navigation rail.
     Private Sub BuildNavigation()
         _nav.MarkTitle = "LanviMex"
-        _nav.AddItem(NavScales, Lang.Tr("Grading scales"), "" & ChrW(&HE80A) & "", False, False)
-        _nav.AddItem(NavFullScreen, Lang.Tr("Full screen"), "" & ChrW(&HE8FF) & "", False, True)
-        _nav.AddItem(NavInfo, Lang.Tr("About the scales"), "" & ChrW(&HE897) & "", False, False)
-        _nav.AddItem(NavSettings, Lang.Tr("Settings"), "" & ChrW(&HE713) & "", True, False)
-        _nav.AddItem(NavAbout, Lang.Tr("About"), "" & ChrW(&HE946) & "", True, True)
+        _nav.AddItem(NavScales, Lang.Tr("Grading scales"), ChrW(&HE80A), False, False)
+        _nav.AddItem(NavFullScreen, Lang.Tr("Full screen"), ChrW(&HE8FF), False, True)
+        _nav.AddItem(NavInfo, Lang.Tr("About the scales"), ChrW(&HE897), False, False)
+        _nav.AddItem(NavSettings, Lang.Tr("Settings"), ChrW(&HE713), True, False)
+        _nav.AddItem(NavAbout, Lang.Tr("About"), ChrW(&HE946), True, True)
         _nav.Logo = Program.LogoImage
         AddHandler _nav.ItemClicked,
             Sub(s, id)
@@ -128,7 +128,7 @@ Public Class MainForm
             .AutoSize = True,
             .Margin = New Padding(0, 9, 4, 0),
             .ForeColor = Theme.Muted,
-            .Text = If(Theme.IconFont Is Nothing, "", "" & ChrW(&HE774) & ""),
+            .Text = If(Theme.IconFont Is Nothing, "", ChrW(&HE774)),
             .Font = If(Theme.IconFont, Theme.BodyFont)
         }
         _top.AddControl(globe)

@@ -39,8 +39,8 @@ Public Module Program
                   ' A pixel whose channels differ by less than 24 counts as grey. For example
                   ' (100,104,110) has a spread of 10, so light is 255 - 33 = 222, giving
                   ' (202,206,212). Light never drops below 170, so the subtractions stay positive.
-                  If CByte(Math.Max(pixel.R, Math.Max(pixel.G, pixel.B)) -
-                           Math.Min(pixel.R, Math.Min(pixel.G, pixel.B))) < 24 Then
+                  If Math.Max(pixel.R, Math.Max(pixel.G, pixel.B)) -
+                     Math.Min(pixel.R, Math.Min(pixel.G, pixel.B)) < 24 Then
                      Dim light = Math.Min(255, 255 - pixel.R \ 3)
                      bitmap.SetPixel(x, y, Color.FromArgb(pixel.A, light - 20, light - 16, light - 10))
                   End If

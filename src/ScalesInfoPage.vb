@@ -86,7 +86,7 @@ Public Class ScalesInfoPage
             ' Column is index \ perColumn and row is index Mod perColumn, so the list fills the
             ' first column top to bottom, then the second; with 8 per column, index 9 (scale 10)
             ' lands in column 1, row 1.
-            listTable.Controls.Add(link, CInt(index \ perColumn), CInt(index Mod perColumn))
+            listTable.Controls.Add(link, index \ perColumn, index Mod perColumn)
         Next
         stack.Controls.Add(MakeCard(Lang.Tr("The 16 scales"),
             Paragraph(Lang.Tr("Click a scale to open it.")), listTable))
@@ -164,7 +164,7 @@ Public Class GradeSwatch
 
         ' Contrast-pick the digit colour against the swatch behind it so the
         ' grade remains legible.
-        Dim luminance As Integer = (CInt(colour.R) * 299 + CInt(colour.G) * 587 + CInt(colour.B) * 114) \ 1000
+        Dim luminance As Integer = (colour.R * 299 + colour.G * 587 + colour.B * 114) \ 1000
         Dim textColour = If(luminance > 150, Color.FromArgb(20, 20, 20), Color.White)
         TextRenderer.DrawText(g, Grade.ToString(System.Globalization.CultureInfo.CurrentCulture),
                               Theme.StrongFont, ClientRectangle, textColour,

@@ -77,7 +77,7 @@ Public Class TopBar
             g.FillEllipse(brush, 20, by, badge, badge)
          End Using
          ' The same brightness rule as the grade badges: dark text on light colours.
-         Dim luma = (CInt(BadgeColour.R) * 299 + CInt(BadgeColour.G) * 587 + CInt(BadgeColour.B) * 114) \ 1000
+         Dim luma = (BadgeColour.R * 299 + BadgeColour.G * 587 + BadgeColour.B * 114) \ 1000
          TextRenderer.DrawText(g, BadgeText, Theme.StrongFont, New Rectangle(20, by, badge, badge),
                                If(luma > 150, Color.FromArgb(20, 20, 20), Color.White),
                                TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
