@@ -68,7 +68,7 @@ Public Class MainForm
         RefreshVersionChip()
     End Sub
 
-    '' Builds the left navigation rail.
+    ' Builds the left navigation rail.
     Private Sub BuildNavigation()
         _nav.MarkTitle = "LanviMex"
         _nav.AddItem(NavScales, Lang.Tr("Grading scales"), ChrW(&HE80A), False, False)
@@ -83,13 +83,13 @@ Public Class MainForm
             End Sub
         AddHandler _nav.CollapsedChanged,
             Sub()
-                '' Remember the collapse state for next launch.
+                ' Remember the collapse state for next launch.
                 Program.Settings.NavCollapsed = _nav.Collapsed
                 Program.SaveSettingsQuietly()
             End Sub
     End Sub
 
-    '' Routes a navigation item to its destination.
+    ' Routes a navigation item to its destination.
     Private Sub NavigateTo(id As String)
         Select Case id
             Case NavScales
@@ -105,16 +105,16 @@ Public Class MainForm
         End Select
     End Sub
 
-    '' Builds the slim top bar: colour-scheme picker, language list,
-    '' and version chip.
+    ' Builds the slim top bar: colour-scheme picker, language list,
+    ' and version chip.
     Private Sub BuildTopBar()
         AddHandler _top.HeadingClicked,
             Sub()
                 ShowPage(_gradingPage)
             End Sub
 
-        ''* Colour scheme, always visible. Choosing one applies
-        ''* everywhere straight away.
+        ' Colour scheme, always visible. Choosing one applies
+        ' everywhere straight away.
         schemePicker.Margin = New Padding(0, 3, 14, 0)
         AddHandler schemePicker.SchemeChosen,
             Sub(s, scheme)
@@ -122,8 +122,8 @@ Public Class MainForm
             End Sub
         _top.AddControl(schemePicker)
 
-        ''* Language picker - a globe glyph labels it without needing
-        ''* another row of words.
+        ' Language picker - a globe glyph labels it without needing
+        ' another row of words.
         Dim globe As New Label With {
             .AutoSize = True,
             .Margin = New Padding(0, 9, 4, 0),
@@ -147,8 +147,8 @@ Public Class MainForm
         chipTip.SetToolTip(cboLanguage, Lang.Tr("Language"))
         AddHandler cboLanguage.SelectedIndexChanged,
             Sub()
-                ''* Selecting a language applies everywhere straight
-                ''* away - no settings page needed.
+                ' Selecting a language applies everywhere straight
+                ' away - no settings page needed.
                 If _syncingLanguage OrElse cboLanguage.SelectedIndex < 0 Then
                     Exit Sub
                 End If
@@ -165,17 +165,17 @@ Public Class MainForm
         _top.AddChip(versionChip)
     End Sub
 
-    '' Applies a colour scheme and language. A change restarts the
-    '' window, so that every control is built again with the new
-    '' appearance and text.
+    ' Applies a colour scheme and language. A change restarts the
+    ' window, so that every control is built again with the new
+    ' appearance and text.
     Private Sub ApplyAppearance(scheme As ColourScheme, language As AppLanguage)
         If scheme = Program.Settings.ColourScheme AndAlso
            language = Program.Settings.Language Then
             Exit Sub
         End If
 
-        ''* Leave any other page first. If it cannot be left, put the
-        ''* language list back to the current language.
+        ' Leave any other page first. If it cannot be left, put the
+        ' language list back to the current language.
         If _current IsNot _gradingPage AndAlso _current IsNot _infoPage AndAlso
            Not ShowPage(_gradingPage) Then
             ' The flag stops the SelectedIndexChanged handler from calling ApplyAppearance again
@@ -201,7 +201,7 @@ Public Class MainForm
             End Sub)
     End Sub
 
-    '' Builds the always-visible menu bar.
+    ' Builds the always-visible menu bar.
     Private Sub BuildMainMenu()
         _menu.Dock = DockStyle.Top
         _menu.Font = Theme.BodyFont
@@ -271,20 +271,20 @@ Public Class MainForm
                                                                      Program.OpenUrl("https://www.minerex-software-solutions.com")
                                                                  End Sub)
 
-        '' Give the menu bar the shared themed drop-downs and the
-        '' surface colour.
+        ' Give the menu bar the shared themed drop-downs and the
+        ' surface colour.
         Theme.StyleMenu(_menu)
         _menu.BackColor = Theme.Surface
     End Sub
 
-    '' Adds a top-level menu.
+    ' Adds a top-level menu.
     Private Function TopMenu(text As String) As ToolStripMenuItem
         Dim item As New ToolStripMenuItem(text)
         _menu.Items.Add(item)
         Return item
     End Function
 
-    '' Adds a single menu item that runs an action when clicked.
+    ' Adds a single menu item that runs an action when clicked.
     Private Function MenuItem(parent As ToolStripMenuItem, text As String, action As Action, Optional shortcut As String = "") As ToolStripMenuItem
         ' The shortcut text is only shown beside the item; it does not bind a key.
         Dim item As New ToolStripMenuItem(text) With {
@@ -304,8 +304,8 @@ Public Class MainForm
         Return item
     End Function
 
-    '' Moves the selected condition by one and returns to the grading
-    '' page if necessary.
+    ' Moves the selected condition by one and returns to the grading
+    ' page if necessary.
     Private Sub StepCondition(delta As Integer)
         ' If the current page refuses to be left, the selection does not move.
         If ShowPage(_gradingPage) Then
@@ -313,17 +313,17 @@ Public Class MainForm
         End If
     End Sub
 
-    '' Moves the selected grade by one and returns to the grading page
-    '' if necessary.
+    ' Moves the selected grade by one and returns to the grading page
+    ' if necessary.
     Private Sub StepGrade(delta As Integer)
         If ShowPage(_gradingPage) Then
             _gradingPage.SetSelection(_gradingPage.ConditionIndex, _gradingPage.Grade + delta, False)
         End If
     End Sub
 
-    '' Makes page the visible page. Returns False (with force false)
-    '' if the current page has unsaved changes and the user chose not
-    '' to leave it.
+    ' Makes page the visible page. Returns False (with force false)
+    ' if the current page has unsaved changes and the user chose not
+    ' to leave it.
     Private Function ShowPage(page As PageBase, Optional force As Boolean = False) As Boolean
         If page Is _current Then
             Return True
@@ -339,8 +339,8 @@ Public Class MainForm
         ' flag keeps a re-added page from being scaled twice. For example, at 144 DPI the factor
         ' is 1.5. At 96 DPI the factor is 1.0 and no scaling is done.
         If page.Parent Is Nothing Then
-            ''* Bring the page to the display DPI exactly once: it is
-            ''* laid out at 96 DPI.
+            ' Bring the page to the display DPI exactly once: it is
+            ' laid out at 96 DPI.
             Dim factor As Single = DeviceDpi / 96.0F
             If Not page.Scaled AndAlso Math.Abs(factor - 1.0F) > 0.01F Then
                 page.Scale(New SizeF(factor, factor))
@@ -361,7 +361,7 @@ Public Class MainForm
         _current = page
         _host.ResumeLayout(True)
 
-        ''* Keep the navigation rail in step with what is on screen.
+        ' Keep the navigation rail in step with what is on screen.
         _nav.SelectedId = If(page Is _gradingPage, NavScales,
                              If(page Is _infoPage, NavInfo,
                                 If(TypeOf page Is SettingsPage, NavSettings, "")))
@@ -369,14 +369,14 @@ Public Class MainForm
         ' Called after the page is current and laid out.
         page.OnShownPage()
 
-        ''* A settings page that has been left is removed and disposed.
+        ' A settings page that has been left is removed and disposed.
         If previous IsNot Nothing AndAlso previous Is _settingsPage Then
             CloseSettingsPage()
         End If
         Return True
     End Function
 
-    '' Disposes the settings page once it is off display.
+    ' Disposes the settings page once it is off display.
     Private Sub CloseSettingsPage()
         ' Clear the field before removing the page, so anything that runs meanwhile sees no
         ' settings page open.
@@ -396,7 +396,7 @@ Public Class MainForm
     End Sub
 
 
-    '' Shows the scales information page, built on first use.
+    ' Shows the scales information page, built on first use.
     Friend Sub ShowScalesInfo()
         If _infoPage Is Nothing Then
             _infoPage = New ScalesInfoPage
@@ -412,15 +412,15 @@ Public Class MainForm
         ShowPage(_infoPage)
     End Sub
 
-    '' Shows the About dialog.
+    ' Shows the About dialog.
     Friend Sub ShowAbout()
         Using dlg As New AboutForm
             dlg.ShowDialog(Me)
         End Using
     End Sub
 
-    '' Shows the current condition full screen, on the screen this
-    '' window is on.
+    ' Shows the current condition full screen, on the screen this
+    ' window is on.
     Friend Sub ShowFullScreen()
         If ShowPage(_gradingPage) Then
             ' The full-screen form opens on the monitor showing this window.
@@ -430,8 +430,8 @@ Public Class MainForm
         End If
     End Sub
 
-    '' Refreshes the slim top bar for the condition and grade in
-    '' view, and the window title.
+    ' Refreshes the slim top bar for the condition and grade in
+    ' view, and the window title.
     Private Sub RefreshHeading()
         Dim condition As Condition = _gradingPage.Condition
         Dim grade As Integer = _gradingPage.Grade
@@ -441,7 +441,7 @@ Public Class MainForm
         Text = $"{Conditions.Caption(condition, grade)} - {Program.ProductTitle}"
     End Sub
 
-    '' Shows the version number in the top bar.
+    ' Shows the version number in the top bar.
     Private Sub RefreshVersionChip()
         If _update IsNot Nothing Then
             versionChip.Text = Lang.Tr("Update {0} available", _update.VersionText)
@@ -468,11 +468,11 @@ Public Class MainForm
         _nav.Collapsed = Program.Settings.NavCollapsed
     End Sub
 
-    '' Restores the window size and position from the settings. A
-    '' window position is only honoured if it is still on a screen:
-    '' the monitor may have been disconnected since it was saved. A
-    '' window handed over by a restart keeps its maximised state from
-    '' that hand-over rather than the saved one.
+    ' Restores the window size and position from the settings. A
+    ' window position is only honoured if it is still on a screen:
+    ' the monitor may have been disconnected since it was saved. A
+    ' window handed over by a restart keeps its maximised state from
+    ' that hand-over rather than the saved one.
     Private Sub RestoreWindowPlacement()
         Dim [resume] As FormWindowState? = Program.ResumeState
         ' Cleared once read, so a later normal launch falls back to the saved WindowMaximised
@@ -511,8 +511,8 @@ Public Class MainForm
         CheckForUpdatesInBackground()
     End Sub
 
-    '' Handles the shortcut keys. Returns True to mark the key as
-    '' handled.
+    ' Handles the shortcut keys. Returns True to mark the key as
+    ' handled.
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message,
                                                keyData As Keys) As Boolean
         ' Handled here so these keys work whichever control has focus.
@@ -523,10 +523,10 @@ Public Class MainForm
             Case Keys.F11
                 ShowFullScreen()
                 Return True
-            Case Keys.Control Or Keys.Oemcomma   '' Ctrl+, the settings shortcut
+            Case Keys.Control Or Keys.Oemcomma   ' Ctrl+, the settings shortcut
                 ShowSettings()
                 Return True
-            Case Keys.Control Or Keys.Shift Or Keys.U   '' Ctrl+Shift+U
+            Case Keys.Control Or Keys.Shift Or Keys.U   ' Ctrl+Shift+U
                 ' This shortcut has no menu entry.
                 PublishUpdateDialog.ShowProtected(Me)
                 Return True
@@ -536,8 +536,8 @@ Public Class MainForm
     End Function
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
-        '' A page with unsaved changes that the user chose to keep holds
-        '' the window open.
+        ' A page with unsaved changes that the user chose to keep holds
+        ' the window open.
         If e.CloseReason = CloseReason.UserClosing AndAlso
            _current IsNot Nothing AndAlso Not _current.CanLeave() Then
             e.Cancel = True
@@ -549,8 +549,8 @@ Public Class MainForm
         If Not e.Cancel Then
             Dim settings As AppSettings = Program.Settings
             settings.WindowMaximised = (WindowState = FormWindowState.Maximized)
-            ''* RestoreBounds is where the window sits when it is not
-            ''* maximised; when it is maximised Bounds is the screen.
+            ' RestoreBounds is where the window sits when it is not
+            ' maximised; when it is maximised Bounds is the screen.
             Dim rect As Rectangle = If(WindowState = FormWindowState.Normal, Bounds, RestoreBounds)
             ' A zero-sized rectangle is not stored, so the last good bounds are kept.
             If rect.Width > 0 AndAlso rect.Height > 0 Then
@@ -566,8 +566,8 @@ Public Class MainForm
         MyBase.OnFormClosed(e)
     End Sub
 
-    '' Shows the settings page. A page with unsaved edits that the
-    '' user chose to keep is not replaced.
+    ' Shows the settings page. A page with unsaved edits that the
+    ' user chose to keep is not replaced.
     Friend Sub ShowSettings(Optional startPage As String = "")
         If _settingsPage Is Nothing Then
             ' A new settings page is built only once the current page agrees to be left. Force
@@ -578,7 +578,7 @@ Public Class MainForm
                 ShowPage(_settingsPage, True)
             End If
         ElseIf ShowPage(_settingsPage) AndAlso startPage <> "" Then
-            ''* Already open: switch to the requested section.
+            ' Already open: switch to the requested section.
             _settingsPage.SelectPage(startPage)
         End If
     End Sub
@@ -604,11 +604,11 @@ Public Class MainForm
                         finished.Dispose()
                     End Sub)
         If saved Then
-            ''* Let the grading page pick up the saved settings.
+            ' Let the grading page pick up the saved settings.
             _gradingPage.ApplySettings()
 
-            ''* A changed appearance or language is built in when the
-            ''* window opens, so the window is restarted.
+            ' A changed appearance or language is built in when the
+            ' window opens, so the window is restarted.
             If scheme <> Program.Settings.ColourScheme OrElse
                language <> Program.Settings.Language Then
                 Program.Settings.ColourScheme = scheme
@@ -620,8 +620,8 @@ Public Class MainForm
         End If
     End Sub
 
-    '' Shows the update dialog. When a result is already at hand it is
-    '' passed in and nothing is polled again.
+    ' Shows the update dialog. When a result is already at hand it is
+    ' passed in and nothing is polled again.
     Friend Sub CheckForUpdates(Optional info As UpdateInfo = Nothing,
                                Optional owner As IWin32Window = Nothing)
         Using dlg As New UpdateDialog(info)
@@ -629,9 +629,9 @@ Public Class MainForm
         End Using
     End Sub
 
-    '' Checks for an update in the background when the check at start-up
-    '' is switched on. A version other than the one the user skipped
-    '' is offered in the update dialog.
+    ' Checks for an update in the background when the check at start-up
+    ' is switched on. A version other than the one the user skipped
+    ' is offered in the update dialog.
     Private Async Sub CheckForUpdatesInBackground()
         ' Started from OnShown without being awaited, so start-up does not wait for the check.
         If Not Program.Settings.UpdateCheckAtStart Then
@@ -658,8 +658,8 @@ Public Class MainForm
             Exit Sub
         End If
 
-        ''* Wait while other windows are open, so the dialog does not
-        ''* get in the way.
+        ' Wait while other windows are open, so the dialog does not
+        ' get in the way.
         While OwnedForms.Length > 0 OrElse Application.OpenForms.Count > 1
             Await Task.Delay(2000)
             If IsDisposed OrElse Not Visible Then
