@@ -68,7 +68,6 @@ Public Class AppSettings
       Return settings
    End Function
    Public Sub Save()
-      Dim inv = CultureInfo.InvariantCulture
       Dim lines As New List(Of String) From {
          "# LanviMex settings for this user",
          "colour_scheme=" & ColourScheme.ToString.ToLowerInvariant,
@@ -76,7 +75,7 @@ Public Class AppSettings
             "nav_collapsed=" & If(NavCollapsed, "1", "0"),
             "remember_last_scale=" & If(RememberLastScale, "1", "0"),
             "last_condition=" & LastCondition,
-            "last_grade=" & LastGrade.ToString(inv),
+            "last_grade=" & LastGrade.ToString(CultureInfo.InvariantCulture),
             "show_grade_strip=" & If(ShowGradeStrip, "1", "0"),
             "window_bounds=" & If(WindowBounds.IsEmpty, "",
                                   String.Join(",", WindowBounds.X, WindowBounds.Y,

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Presents one grade of a clinical condition in full: the grading picture fills
 ''' the canvas at high quality, with a caption band below it.
-''' Mouse wheel steps between grades, backed up by the keyboard in Grading.
+''' Mouse wheel steps between grades, backed up by the keyboard in GradingPage.
 ''' </summary>
 Public Class GradePicture
     Inherits Control

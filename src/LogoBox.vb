@@ -20,7 +20,7 @@ Public Class LogoBox
     End Sub
 
     ''' <summary>Where the logo is placed when the area is wider than the logo.</summary>
-    <DefaultValue(0)>
+    <DefaultValue(HorizontalAlignment.Left)>
     Public Property Alignment As HorizontalAlignment
         Get
             Return _alignment
